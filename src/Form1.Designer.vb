@@ -60,7 +60,6 @@ Partial Class Form1
         '
         'btnLoad
         '
-        Me.btnLoad.Enabled = False
         Me.btnLoad.Font = New System.Drawing.Font("Segoe UI", 15.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.btnLoad.Location = New System.Drawing.Point(60, 342)
         Me.btnLoad.Name = "btnLoad"
@@ -79,7 +78,6 @@ Partial Class Form1
         '
         'Button1
         '
-        Me.Button1.Enabled = False
         Me.Button1.Font = New System.Drawing.Font("Segoe UI", 15.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.Button1.Location = New System.Drawing.Point(220, 342)
         Me.Button1.Name = "Button1"
@@ -100,7 +98,6 @@ Partial Class Form1
         '
         'btnFetch
         '
-        Me.btnFetch.Enabled = False
         Me.btnFetch.Font = New System.Drawing.Font("Segoe UI", 15.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.btnFetch.Location = New System.Drawing.Point(472, 342)
         Me.btnFetch.Name = "btnFetch"

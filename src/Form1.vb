@@ -11,6 +11,7 @@ Public Class Form1
     Private ShipmentColumnHash As New Hashtable
     Private ShipmentStartHash As New Hashtable
     Private ShipmentLengthHash As New Hashtable
+    Private FtpTempFolder As String = System.Configuration.ConfigurationManager.AppSettings("FtpTempFolder")
 
     Private Function GetFTPConnection() As FTPConnection
         Dim conn As FTPConnection = New FTPConnection()
@@ -213,21 +214,21 @@ Public Class Form1
             FileList = (Me.FtpConnection1.GetFiles())
             For i = 0 To FileList.Count - 1
                 RichTextBox1.Text = RichTextBox1.Text.ToString & FileList(i).ToString & vbCrLf
-                FtpConnection1.DownloadFile("C:\ftp_temp\", FileList(i))
+                FtpConnection1.DownloadFile(FtpTempFolder, FileList(i))
 
-                Dim Fileinfo As New FileInfo("C:\ftp_temp\" & FileList(i).ToString)
+                Dim Fileinfo As New FileInfo(FtpTempFolder & FileList(i).ToString)
                 ' Zero-length downloads are neither renamed nor imported, and they stay under
                 ' their server name.
                 If Fileinfo.Length > 0 Then
-                    ' RenameFile takes only the new name, so the file stays in C:\ftp_temp. If a
+                    ' RenameFile takes only the new name, so the file stays in the download folder. If a
                     ' file with today's prefixed name already exists, this throws and the outer
                     ' Catch ends the whole batch.
-                    My.Computer.FileSystem.RenameFile("C:\ftp_temp\" & FileList(i).ToString, Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
-                    RichTextBox1.Text = RichTextBox1.Text.ToString & "Rename File " & "C:\ftp_temp\" & FileList(i).ToString & "To" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString & vbCrLf
-                    If IsCoilData("C:\ftp_temp\" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString) Then
-                        PushCoilData("C:\ftp_temp\" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
+                    My.Computer.FileSystem.RenameFile(FtpTempFolder & FileList(i).ToString, Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
+                    RichTextBox1.Text = RichTextBox1.Text.ToString & "Rename File " & FtpTempFolder & FileList(i).ToString & "To" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString & vbCrLf
+                    If IsCoilData(FtpTempFolder & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString) Then
+                        PushCoilData(FtpTempFolder & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
                     Else
-                        PushShipmentData("C:\ftp_temp\" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
+                        PushShipmentData(FtpTempFolder & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
                     End If
                 End If
             Next
@@ -297,17 +298,17 @@ Public Class Form1
             FileList = (Me.FtpConnection1.GetFiles())
             For i = 0 To FileList.Count - 1
                 RichTextBox1.Text = RichTextBox1.Text.ToString & FileList(i).ToString & vbCrLf
-                FtpConnection1.DownloadFile("C:\ftp_temp\", FileList(i))
+                FtpConnection1.DownloadFile(FtpTempFolder, FileList(i))
 
-                Dim Fileinfo As New FileInfo("C:\ftp_temp\" & FileList(i).ToString)
+                Dim Fileinfo As New FileInfo(FtpTempFolder & FileList(i).ToString)
                 ' Same flow as the load-time run, but without logging the rename, and it does not
                 ' exit afterwards.
                 If Fileinfo.Length > 0 Then
-                    My.Computer.FileSystem.RenameFile("C:\ftp_temp\" & FileList(i).ToString, Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
-                    If IsCoilData("C:\ftp_temp\" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString) Then
-                        PushCoilData("C:\ftp_temp\" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
+                    My.Computer.FileSystem.RenameFile(FtpTempFolder & FileList(i).ToString, Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
+                    If IsCoilData(FtpTempFolder & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString) Then
+                        PushCoilData(FtpTempFolder & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
                     Else
-                        PushShipmentData("C:\ftp_temp\" & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
+                        PushShipmentData(FtpTempFolder & Format(DateTime.Now, "yyyy_MM_dd_") & FileList(i).ToString)
                     End If
 
                 End If
