@@ -11,7 +11,7 @@ Public Class Form1Tests
     Private Const Hidden = BindingFlags.NonPublic Or BindingFlags.Instance
     Private Const ShipmentLine As String = "S24000000120240115C24000000001ACME STEEL          0000012500"
 
-    Private Shared Function Field(form As Form1, name As String) As FieldInfo
+    Private Shared Function Field(name As String) As FieldInfo
         Return GetType(Form1).GetField(name, Hidden)
     End Function
 
@@ -53,7 +53,7 @@ Public Class Form1Tests
             File.WriteAllText(Path.Combine(Partner, files(i)), files(i + 1))
         Next
         Dim form As New Form1
-        Field(form, "FtpTempFolder").SetValue(form, Folder)
+        Field("FtpTempFolder").SetValue(form, Folder)
         messages.AddRange(Answering(AddressOf form.Show))
         Application.DoEvents() ' takes the quit message that Application.Exit leaves behind
         Return form
@@ -68,7 +68,7 @@ Public Class Form1Tests
 
     Private Function Rows(form As Form1, table As String, file As String) As List(Of String)
         Dim found As New List(Of String)
-        Using conn As New SqlConnection(CType(Field(form, "sqlconn").GetValue(form), SqlConnection).ConnectionString)
+        Using conn As New SqlConnection(CType(Field("sqlconn").GetValue(form), SqlConnection).ConnectionString)
             conn.Open()
             Dim cmd As New SqlCommand("SELECT * FROM " & table & " WHERE DATA_FILENAME = @DATA_FILENAME", conn)
             cmd.Parameters.AddWithValue("@DATA_FILENAME", file)
