@@ -17,8 +17,8 @@ Public Class Form1
         Dim conn As FTPConnection = New FTPConnection()
         ' specify minimal required connection paqrameter's
         conn.ServerAddress = "ftp-server.example"
-        conn.UserName = "partner01"
-        conn.Password = "<password>"
+        conn.UserName = System.Configuration.ConfigurationManager.AppSettings("FtpUserName")
+        conn.Password = System.Configuration.ConfigurationManager.AppSettings("FtpPassword")
         Return conn
 
     End Function
@@ -44,6 +44,8 @@ Public Class Form1
             End While
         Catch ex As Exception
             MsgBox(ex.Message)
+        Finally
+            Sr.Close()
         End Try
         Return False
 
@@ -83,13 +85,13 @@ Public Class Form1
             Next
 
             Try
+                ' The line is read before the Open, so a line that fails, or a connection that does
+                ' not open, still consumes it. It is skipped with a message, and the next line goes
+                ' on. Each line is saved on its own, and nothing already saved is undone.
+                FileLine = Sr.ReadLine
                 ' The shared connection is opened and closed once per line. It must be closed
                 ' before the next Open.
                 sqlconn.Open()
-                ' The line is read inside the Try, so a line that fails is still consumed. It is
-                ' skipped with a message, and the next line goes on. Each line is saved on its
-                ' own, and nothing already saved is undone.
-                FileLine = Sr.ReadLine
                 Dim lineHash As New Hashtable
                 SqlCmd.Parameters("@DATA_FILENAME").Value = FileName
                 For i = 1 To CoilColumnHash.Count
@@ -106,6 +108,7 @@ Public Class Form1
             End Try
             LineNo += 1
         End While
+        Sr.Close()
     End Sub
 
     Private Sub PushShipmentData(FileName As String)
@@ -138,8 +141,8 @@ Public Class Form1
             Next
 
             Try
-                sqlconn.Open()
                 FileLine = Sr.ReadLine
+                sqlconn.Open()
 
                 Dim lineHash As New Hashtable
                 SqlCmd.Parameters("@DATA_FILENAME").Value = FileName
@@ -157,10 +160,11 @@ Public Class Form1
             End Try
             LineNo += 1
         End While
+        Sr.Close()
     End Sub
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        sqlconn.ConnectionString = "workstation id=WS01;packet size=4096;user id=appuser;Password=<password>;data source=DBSERVER01;persist security info=False;initial catalog=PRODUCTION_DB"
+        sqlconn.ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("PRODUCTION_DB").ConnectionString
         Dim connex As FTPConnection = GetFTPConnection()
         ' The connection from GetFTPConnection replaces the designer's instance, so the designer's
         ' server settings are not the ones used.
@@ -251,18 +255,19 @@ Public Class Form1
         Dim LineNo As Integer = 1
         dr = OpenFileDialog1.ShowDialog()
         If dr = DialogResult.OK Then
-            Dim Sr As New StreamReader(OpenFileDialog1.FileName)
-            Me.RichTextBox1.Text = ""
-            While Sr.Peek <> -1
-                FileLine = Sr.ReadLine
-                Dim lineHash As New Hashtable
-                For i = 1 To CoilColumnHash.Count
-                    ' This preview always uses the coil template, whatever the file holds. A line
-                    ' too short for a field throws out of the handler.
-                    Me.RichTextBox1.Text = Me.RichTextBox1.Text.ToString & CoilColumnHash(i).ToString & " " & CoilStartHash(i).ToString & " " & CoilLengthHash(i).ToString & "[" & FileLine.Substring(CInt(CoilStartHash(i).ToString) - 1, CInt(CoilLengthHash(i).ToString)) & "]" & vbCrLf
-                Next
-                LineNo += 1
-            End While
+            Using Sr As New StreamReader(OpenFileDialog1.FileName)
+                Me.RichTextBox1.Text = ""
+                While Sr.Peek <> -1
+                    FileLine = Sr.ReadLine
+                    Dim lineHash As New Hashtable
+                    For i = 1 To CoilColumnHash.Count
+                        ' This preview always uses the coil template, whatever the file holds. A line
+                        ' too short for a field throws out of the handler.
+                        Me.RichTextBox1.Text = Me.RichTextBox1.Text.ToString & CoilColumnHash(i).ToString & " " & CoilStartHash(i).ToString & " " & CoilLengthHash(i).ToString & "[" & FileLine.Substring(CInt(CoilStartHash(i).ToString) - 1, CInt(CoilLengthHash(i).ToString)) & "]" & vbCrLf
+                    Next
+                    LineNo += 1
+                End While
+            End Using
         End If
     End Sub
 
@@ -273,18 +278,19 @@ Public Class Form1
 
         dr = OpenFileDialog1.ShowDialog()
         If dr = DialogResult.OK Then
-            Dim Sr As New StreamReader(OpenFileDialog1.FileName)
-            Me.RichTextBox1.Text = ""
-            While Sr.Peek <> -1
-                FileLine = Sr.ReadLine
-                Dim lineHash As New Hashtable
-                For i = 1 To ShipmentColumnHash.Count
-                    ' This preview always uses the shipment template. The same short-line rule
-                    ' applies.
-                    Me.RichTextBox1.Text = Me.RichTextBox1.Text.ToString & ShipmentColumnHash(i).ToString & " " & ShipmentStartHash(i).ToString & " " & ShipmentLengthHash(i).ToString & "[" & FileLine.Substring(CInt(ShipmentStartHash(i).ToString) - 1, CInt(ShipmentLengthHash(i).ToString)) & "]" & vbCrLf
-                Next
-                LineNo += 1
-            End While
+            Using Sr As New StreamReader(OpenFileDialog1.FileName)
+                Me.RichTextBox1.Text = ""
+                While Sr.Peek <> -1
+                    FileLine = Sr.ReadLine
+                    Dim lineHash As New Hashtable
+                    For i = 1 To ShipmentColumnHash.Count
+                        ' This preview always uses the shipment template. The same short-line rule
+                        ' applies.
+                        Me.RichTextBox1.Text = Me.RichTextBox1.Text.ToString & ShipmentColumnHash(i).ToString & " " & ShipmentStartHash(i).ToString & " " & ShipmentLengthHash(i).ToString & "[" & FileLine.Substring(CInt(ShipmentStartHash(i).ToString) - 1, CInt(ShipmentLengthHash(i).ToString)) & "]" & vbCrLf
+                    Next
+                    LineNo += 1
+                End While
+            End Using
         End If
     End Sub
 

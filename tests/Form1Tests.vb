@@ -135,6 +135,24 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub Import_WhenTheDatabaseDoesNotOpen_ShowsAMessageForEachLine_AndEnds()
+        Dim form = Show(New List(Of String))
+        Dim conn = CType(Field("sqlconn").GetValue(form), SqlConnection)
+        Dim working = conn.ConnectionString
+        IO.File.WriteAllText(Folder & "coil.txt", CoilLine("C1") & vbCrLf & CoilLine("C2") & vbCrLf)
+        IO.File.WriteAllText(Folder & "ship.txt", ShipmentLine & vbCrLf & ShipmentLine & vbCrLf)
+        For Each job In {("PushCoilData", "coil.txt"), ("PushShipmentData", "ship.txt")}
+            conn.ConnectionString = "data source=127.0.0.1,1;Connect Timeout=1"
+            ' Opens again after 3 s, which ends an import that repeats the same line.
+            Using reopen As New Timer With {.Interval = 3000}
+                AddHandler reopen.Tick, Sub() conn.ConnectionString = working
+                reopen.Start()
+                Assert.Equal(3, Answering(Sub() Invoke(form, job.Item1, Folder & job.Item2)).Count)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub IsCoilData_LooksAtColumn77OfTheFirstLine()
         Dim form = Show(New List(Of String))
         Dim cases = {(CoilLine("C1") & vbCrLf & ShipmentLine, True), (ShipmentLine & vbCrLf & CoilLine("C1"), False), (CoilLine("C1", "#"), False)}
