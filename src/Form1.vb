@@ -35,7 +35,7 @@ Public Class Form1
                 Else
                     ' Only the first line decides the file type: a '@' in column 77 (index 76)
                     ' marks coil data, and anything else returns at once.
-                    If FileLine.Substring(76, 1).ToString = "@" Then
+                    If FileLine.Substring(76, 1) = "@" Then
                         Return True
                     Else
                         Return False
@@ -165,10 +165,9 @@ Public Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         sqlconn.ConnectionString = System.Configuration.ConfigurationManager.ConnectionStrings("PRODUCTION_DB").ConnectionString
-        Dim connex As FTPConnection = GetFTPConnection()
         ' The connection from GetFTPConnection replaces the designer's instance, so the designer's
         ' server settings are not the ones used.
-        Me.FtpConnection1 = connex
+        Me.FtpConnection1 = GetFTPConnection()
         Dim FileList() As String
         Try
             sqlconn.Open()
@@ -215,7 +214,7 @@ Public Class Form1
             Me.FtpConnection1.Connect()
             ' set transfer folder
             Me.FtpConnection1.ServerDirectory = "/partner01/"
-            FileList = (Me.FtpConnection1.GetFiles())
+            FileList = Me.FtpConnection1.GetFiles()
             For i = 0 To FileList.Count - 1
                 RichTextBox1.Text = RichTextBox1.Text.ToString & FileList(i).ToString & vbCrLf
                 FtpConnection1.DownloadFile(FtpTempFolder, FileList(i))
@@ -301,7 +300,7 @@ Public Class Form1
             Me.FtpConnection1.Connect()
             ' set transfer folder
             Me.FtpConnection1.ServerDirectory = "/partner01/"
-            FileList = (Me.FtpConnection1.GetFiles())
+            FileList = Me.FtpConnection1.GetFiles()
             For i = 0 To FileList.Count - 1
                 RichTextBox1.Text = RichTextBox1.Text.ToString & FileList(i).ToString & vbCrLf
                 FtpConnection1.DownloadFile(FtpTempFolder, FileList(i))
