@@ -92,12 +92,10 @@ Public Class Form1
                 ' The shared connection is opened and closed once per line. It must be closed
                 ' before the next Open.
                 sqlconn.Open()
-                Dim lineHash As New Hashtable
                 SqlCmd.Parameters("@DATA_FILENAME").Value = FileName
                 For i = 1 To CoilColumnHash.Count
                     ' START is 1-based. With START 5 and LENGTH 3, Substring(4, 3) takes columns 5
                     ' to 7. A line too short for a field throws here.
-                    lineHash.Add(i, FileLine.Substring(CInt(CoilStartHash(i).ToString) - 1, CInt(CoilLengthHash(i).ToString)))
                     SqlCmd.Parameters("@" & CoilColumnHash(i).ToString).Value = FileLine.Substring(CInt(CoilStartHash(i).ToString) - 1, CInt(CoilLengthHash(i).ToString))
                 Next
                 SqlCmd.ExecuteNonQuery()
@@ -144,12 +142,10 @@ Public Class Form1
                 FileLine = Sr.ReadLine
                 sqlconn.Open()
 
-                Dim lineHash As New Hashtable
                 SqlCmd.Parameters("@DATA_FILENAME").Value = FileName
                 For i = 1 To ShipmentColumnHash.Count
                     ' Same 1-based START and LENGTH rule as the coil import. A line too short for
                     ' a field is skipped after a message.
-                    lineHash.Add(i, FileLine.Substring(CInt(ShipmentStartHash(i).ToString) - 1, CInt(ShipmentLengthHash(i).ToString)))
                     SqlCmd.Parameters("@" & ShipmentColumnHash(i).ToString).Value = FileLine.Substring(CInt(ShipmentStartHash(i).ToString) - 1, CInt(ShipmentLengthHash(i).ToString))
                 Next
                 SqlCmd.ExecuteNonQuery()
@@ -258,7 +254,6 @@ Public Class Form1
                 Me.RichTextBox1.Text = ""
                 While Sr.Peek <> -1
                     FileLine = Sr.ReadLine
-                    Dim lineHash As New Hashtable
                     For i = 1 To CoilColumnHash.Count
                         ' This preview always uses the coil template, whatever the file holds. A line
                         ' too short for a field throws out of the handler.
@@ -281,7 +276,6 @@ Public Class Form1
                 Me.RichTextBox1.Text = ""
                 While Sr.Peek <> -1
                     FileLine = Sr.ReadLine
-                    Dim lineHash As New Hashtable
                     For i = 1 To ShipmentColumnHash.Count
                         ' This preview always uses the shipment template. The same short-line rule
                         ' applies.
